@@ -1,4 +1,4 @@
-Module modMain
+Public Module modMain
     '--- Process APIs ---
     Public Structure PROCESS_INFORMATION
         Dim hProcess As IntPtr
