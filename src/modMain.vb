@@ -74,7 +74,7 @@ Public Module modMain
 
     Public Function AppPath() As String
         Dim CodeBase As String
-        CodeBase = System.Reflection.Assembly.GetExecutingAssembly().GetName().CodeBase
+        CodeBase = New System.Uri(System.Reflection.Assembly.GetExecutingAssembly().GetName().CodeBase).LocalPath
         AppPath = System.IO.Path.GetDirectoryName(CodeBase)
 
         ' Callers can append a file name directly, and the check avoids a doubled separator.
