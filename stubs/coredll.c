@@ -64,10 +64,11 @@ int CloseHandle(intptr_t handle)
 
 int WaitForSingleObject(intptr_t handle, int ms)
 {
+    int count = started_count < MAX_STARTED ? started_count : MAX_STARTED;
     int slot = 0;
-    while (slot < MAX_STARTED && slot < started_count && started[slot] != handle)
+    while (slot < count && started[slot] != handle)
         slot++;
-    if (slot == MAX_STARTED || slot == started_count)
+    if (slot == count)
         return WAIT_FAILED;
 
     struct timespec pause = {0, 10 * 1000 * 1000};

@@ -1,5 +1,5 @@
 Public Class ProfileTests
-    Private Shared Function NewPath() As String
+    Friend Shared Function NewPath() As String
         Return Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
     End Function
 
@@ -39,7 +39,7 @@ End Class
 Public Class ProcessTests
     <Fact>
     Public Sub StartProcessRunsTheProgramWithItsCommandLineOrReturnsZero()
-        Dim file = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
+        Dim file = ProfileTests.NewPath()
         Dim handle = StartProcess("touch", file)
         Assert.NotEqual(0, handle)
         Assert.Equal(WAIT_OBJECT_0, WaitForSingleObject(New IntPtr(handle), 5000))
