@@ -43,7 +43,7 @@ Public Module modMain
     Public Const WAIT_OBJECT_0 As Integer = 0
     Public Const WAIT_OBJECT_1 As Integer = 1
     Public Const WAIT_TIMEOUT As Integer = &H102
-    Public Const INFINITE As Integer = &HFFFF
+    Public Const INFINITE As Integer = &HFFFFFFFF
 
 
     Public Function StartProcess(ByVal szExePath As String, ByVal cmdLine As String) As Integer

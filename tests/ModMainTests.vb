@@ -45,6 +45,7 @@ Public Class ProcessTests
         Assert.Equal(WAIT_OBJECT_0, WaitForSingleObject(New IntPtr(handle), 5000))
         Assert.True(System.IO.File.Exists(file))
         Assert.Equal(0, StartProcess("/no/such/program", file))
+        Assert.Equal(&HFFFFFFFF, INFINITE)
     End Sub
 End Class
 
