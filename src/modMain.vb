@@ -90,6 +90,7 @@ Public Module modMain
         End If
 
         Dim streamReader As New System.IO.StreamReader(lpszProfileName, System.Text.Encoding.ASCII)
+        If streamReader Is Nothing Then Return ""
         Dim strLine As String = ""
         Dim strTemp() As String
         Dim strValue As String = ""
@@ -127,6 +128,7 @@ Public Module modMain
 
         If System.IO.File.Exists(lpszProfileName) Then
             streamRead = New System.IO.StreamReader(lpszProfileName, System.Text.Encoding.ASCII)
+            If streamRead Is Nothing Then Return False
 
             strLine = ""
             Do While Not streamRead.EndOfStream
@@ -161,7 +163,7 @@ Public Module modMain
         streamWrite.Close()
         System.Windows.Forms.Application.DoEvents()
 
-        ' On Error Resume Next continues past failures, so True is returned on every path.
-        Return True
+        ' On Error Resume Next continues past failures; Err tells whether any of them happened.
+        Return Err.Number = 0
     End Function
 End Module

@@ -34,6 +34,18 @@ Public Class ProfileTests
         System.IO.File.WriteAllText(file, "Name=a" & vbCrLf)
         Assert.Equal("", ReadProfileString(file, "Port"))
     End Sub
+
+    <Fact>
+    Public Sub AFileHeldOpenByAnotherWriterReadsEmptyAndIsReportedAsNotWritten()
+        Dim file = NewPath()
+        Using writer As New FileStream(file, FileMode.Create, FileAccess.Write, FileShare.None)
+            Dim read = System.Threading.Tasks.Task.Run(Function() ReadProfileString(file, "Port"))
+            Dim write = System.Threading.Tasks.Task.Run(Function() WriteProfileString(file, "Port", "3"))
+            Assert.True(read.Wait(5000) AndAlso write.Wait(5000))
+            Assert.Equal("", read.Result)
+            Assert.False(write.Result)
+        End Using
+    End Sub
 End Class
 
 Public Class ProcessTests
