@@ -92,7 +92,7 @@ Public Module modMain
         Dim streamReader As New System.IO.StreamReader(lpszProfileName, System.Text.Encoding.ASCII)
         If streamReader Is Nothing Then Return ""
         Dim strLine As String = ""
-        Dim strTemp() As String
+        Dim strParts() As String
         Dim strValue As String = ""
 
         Do While Not streamReader.EndOfStream
@@ -100,10 +100,10 @@ Public Module modMain
 
             strLine = Replace(Trim(streamReader.ReadLine), vbNullChar, "")
 
-            strTemp = Split(strLine, "=")
+            strParts = Split(strLine, "=")
             ' Keys match case-insensitively. A blank line splits to one empty element, so index 0
             ' always exists.
-            If Trim(strTemp(0).ToUpper) = lpszKeyName.ToUpper Then
+            If Trim(strParts(0).ToUpper) = lpszKeyName.ToUpper Then
                 ' The value is whatever follows the key length plus one for the "=", trimmed. With
                 ' key "Port", the line "Port=80" gives 7 − 5 = 2 characters, "80".
                 strValue = Trim(Right(strLine, Len(strLine) - (Len(lpszKeyName) + 1)))
@@ -124,7 +124,7 @@ Public Module modMain
         Dim streamWrite As System.IO.StreamWriter
         Dim streamRead As System.IO.StreamReader
         Dim strLine As String
-        Dim strTemp() As String
+        Dim strParts() As String
 
         If System.IO.File.Exists(lpszProfileName) Then
             streamRead = New System.IO.StreamReader(lpszProfileName, System.Text.Encoding.ASCII)
@@ -136,10 +136,10 @@ Public Module modMain
 
                 strLine = Replace(Trim(streamRead.ReadLine), vbNullChar, "")
 
-                strTemp = Split(strLine, "=")
+                strParts = Split(strLine, "=")
                 ' Every matching line is replaced, so duplicate keys all get the new value. Other
                 ' lines are kept, but trimmed and stripped of NUL characters.
-                If Trim(strTemp(0).ToUpper) = lpszKeyName.ToUpper Then
+                If Trim(strParts(0).ToUpper) = lpszKeyName.ToUpper Then
                     strData &= Trim(lpszKeyName) & "=" & Trim(lpszString) & vbCrLf
                     bKeyFound = True
                 Else
